@@ -153,9 +153,10 @@ Module modGWEUI
         Dim t_DADomain As Type
 
         Try
-            ' The admin object is created late-bound from its ProgID. Any failure in creating or
-            ' connecting it is reported only as False.
-            t_DADomain = System.Type.GetTypeFromProgID("NovellGroupWareAdmin")
+            ' The admin object is created late-bound from its ProgID, or from the stand-in's class
+            ' where no ProgID is registered. Any failure in creating or connecting it is reported
+            ' only as False.
+            t_DADomain = If(System.Type.GetTypeFromProgID("NovellGroupWareAdmin"), GetType(AdminTypeLibrary.System))
             gSystem = Activator.CreateInstance(t_DADomain)
             gSystem.Connect(DomainPath)
             gDomain = gSystem.ConnectedDomain
