@@ -128,7 +128,7 @@ Module modGWEUI
                     Params.ImportFile = CmdArgs(CountVar + 1).ToString
                     'Is It a Full File Path?
                     If Params.ImportFile.IndexOf("\") = 0 Then
-                        Params.ImportFile = Environment.CurrentDirectory & Params.ImportFile
+                        Params.ImportFile = IO.Path.GetFullPath(Params.ImportFile)
                     End If
                     CountVar = CountVar + 1
                 End If
@@ -349,9 +349,10 @@ Module modGWEUI
                         If Not Params.IgnoreErrors Then
                             'We Stop Processing
                             Console.WriteLine()
-                            ' The log is closed here so the lines written so far are flushed
-                            ' before the early return.
+                            ' The log and the import file are closed here, so the lines written so
+                            ' far are flushed before the early return.
                             If Params.LogFile <> "" Then LogWriter.Close()
+                            ImportFile.Close()
                             Return (ex.Message & " on record " & EntriesCounter)
                         End If
                     End Try
@@ -381,6 +382,8 @@ Module modGWEUI
             Console.WriteLine()
             Result = "Success"
         Catch ex As Exception
+            If ImportFile IsNot Nothing Then ImportFile.Close()
+            If Params.LogFile <> "" Then LogWriter.Close()
             Result = ex.Message
         End Try
 

@@ -45,6 +45,18 @@ Public Class GweuiTests
         Assert.Contains("Total Entries: 2 Errors: 0", Output)
         Assert.Equal({"jdoe,PO1,GWIA,Doe,John,Engineer,Research,555-0100,555-0101,jdoe.x,example.com,",
                       "asmith,PO2,GW2,Smith,,,,,,,,"}, DomainUsers())
+
+        ' An import path that starts with a backslash is opened as it stands, not appended to the current directory.
+        Dim BackslashPath As String = IO.Path.Combine(Folder, "\backslash.csv")
+        IO.File.WriteAllLines(BackslashPath, {"bjones,PO3,GW3"})
+        Dim StartDirectory As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Folder
+        Try
+            Output = Run("-d", DomainPath, "-f", "\backslash.csv")
+        Finally
+            Environment.CurrentDirectory = StartDirectory
+        End Try
+        Assert.Contains("1 bjones,PO3,GW3,,,,,,,,", Output)
     End Sub
 
     <Fact>
