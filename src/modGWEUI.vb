@@ -119,13 +119,13 @@ Module modGWEUI
             ElseIf ThisParam = "-d" Then
                 'Loading the Domain Path, Where to Find the Directory
                 If CountVar + 1 < CmdArgs.Length Then
-                    Params.DomainPath = CmdArgs(CountVar + 1).ToString
+                    Params.DomainPath = CmdArgs(CountVar + 1)
                     CountVar = CountVar + 1
                 End If
             ElseIf ThisParam = "-f" Then
                 'Want to Load Up With the File
                 If CountVar + 1 < CmdArgs.Length Then
-                    Params.ImportFile = CmdArgs(CountVar + 1).ToString
+                    Params.ImportFile = CmdArgs(CountVar + 1)
                     'Is It a Full File Path?
                     If Params.ImportFile.IndexOf("\") = 0 Then
                         Params.ImportFile = IO.Path.GetFullPath(Params.ImportFile)
@@ -135,7 +135,7 @@ Module modGWEUI
             ElseIf ThisParam = "-l" Then
                 'Error Log File
                 If CountVar + 1 < CmdArgs.Length Then
-                    Params.LogFile = CmdArgs(CountVar + 1).ToString
+                    Params.LogFile = CmdArgs(CountVar + 1)
                     CountVar = CountVar + 1
                 End If
             ElseIf ThisParam = "-c" Then
