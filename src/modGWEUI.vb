@@ -349,8 +349,8 @@ Module modGWEUI
                         If Not Params.IgnoreErrors Then
                             'We Stop Processing
                             Console.WriteLine()
-                            ' The log and the import file are closed here, so the lines written so
-                            ' far are flushed before the early return.
+                            ' The log and the import file are closed before the early return, so the
+                            ' log lines written so far are flushed.
                             If Params.LogFile <> "" Then LogWriter.Close()
                             ImportFile.Close()
                             Return (ex.Message & " on record " & EntriesCounter)
